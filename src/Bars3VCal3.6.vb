@@ -674,13 +674,13 @@ Partial Public Class Bars3VCal3
 		Dim ikz, ikz1, kp As Integer
 		'-----------------------------
 		ikz = 0
-		' RMmatrix is indexed by the count of free freedoms in original order, and each value goes
-		' only to the diagonal of its compact column.
+		' RMmatrix is indexed by the count of free freedoms in original order, and each value is
+		' added to the diagonal of its compact column.
 		For ikz1 = 1 To Nall
 			If Nodemb(ikz1) > 0 Then
 				ikz = ikz + 1
 				kp = Lcomp(ikz1)
-				RMmatb(Idiag(kp)) = RMmatrix(ikz)
+				RMmatb(Idiag(kp)) = RMmatb(Idiag(kp)) + RMmatrix(ikz)
 			End If
 		Next ikz1
 	End Sub
