@@ -614,6 +614,7 @@ Partial Public Class Bars3VCal3
         wk = Math.Sqrt(RMmatb(1))
         Umatrix(1) = wk
         For im = 2 To Mband
+            If im > Norder Then Exit For
             ' Position of element (1,im); it exists only if it lies above the previous column's
             ' diagonal.
             imiv = Idiag(im) - im + 1

@@ -282,7 +282,9 @@ Partial Public Class Bars3VCal3
     Private Sub EigenSet(ByVal nx As Integer)
 
         Dim Em1(), Silval2 As Double, Is2() As Integer, K0, L, L1, KA As Integer
+        ' The Jacobi method picks from the whole converged diagonal 1..nx.
         L = NumMax
+        If KindCalc = 0 Then L = nx
         ReDim Em1(L), Is2(L)
         If KindCalc = 0 Then
             ReDim NumEJacobi(Mset)
@@ -792,6 +794,7 @@ Partial Public Class Bars3VCal3
                 Amatrix(L1, K0) = 0.0#
             Next K0
             Kend = L1 + Mband - 1
+            If Kend > Norder Then Kend = Norder
             For K0 = L1 To Kend
                 Nb = Idiag(K0) - (K0 - L1)
                 If Nb > Idiag(K0 - 1) Then
