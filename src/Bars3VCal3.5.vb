@@ -529,6 +529,7 @@ EndLoop:
 				For j = 1 To Nspring
 					ip1 = KPspring(j, 1)
 					jz = KPspring(j, 2)
+					If ip1 = jk Or jz = jk Then NN1(i) = 1
 					If ip1 = jk Then
 						' A spring whose second end is 0 is attached only to node jk and adds no
 						' neighbour.
@@ -546,6 +547,7 @@ EndLoop:
 				For j = 1 To Ndamp
 					ip1 = KPdamp(j, 1)
 					jz = KPdamp(j, 2)
+					If ip1 = jk Or jz = jk Then NN1(i) = 1
 					If ip1 = jk Then
 						If jz > 0 Then
 							m = Kcomp(jz)
@@ -627,6 +629,7 @@ EndLoop:
 				For j = 1 To Nspring
 					ip1 = KPspring(j, 1)
 					jz = KPspring(j, 2)
+					If ip1 = jk Or jz = jk Then NN1(i) = 1
 					If ip1 = jk Then
 						If jz > 0 Then
 							m = Kcomp(jz)
@@ -642,6 +645,7 @@ EndLoop:
 				For j = 1 To Ndamp
 					ip1 = KPdamp(j, 1)
 					jz = KPdamp(j, 2)
+					If ip1 = jk Or jz = jk Then NN1(i) = 1
 					If ip1 = jk Then
 						If jz > 0 Then
 							m = Kcomp(jz)

@@ -395,11 +395,11 @@ Partial Public Class Bars3VCal3
                 '//[CAL280]
                 '//[CAL282]
                 For ie = 1 To 3
-                    ' A spring with no second node changes only the diagonal, by Cspring per
-                    ' direction.
+                    ' A spring with no second node adds Cspring per direction to the diagonal
+                    ' only.
                     ND1 = ND1 + 1
                     N11 = Idiag(ND1)
-                    RKmatb(N11) = RKmatb(N11) - Cspring(kt, ie)
+                    RKmatb(N11) = RKmatb(N11) + Cspring(kt, ie)
                 Next ie
                 '//[CAL284]
             Else
@@ -441,7 +441,7 @@ Partial Public Class Bars3VCal3
                         ND1 = ND1 + 1
                         N11 = Idiag(ND1)
                         '//[CAL309]
-                        RKmatb(N11) = RKmatb(N11) - PQ1(ie) * Cos(ie)
+                        RKmatb(N11) = RKmatb(N11) + PQ1(ie) * Cos(ie)
                         '//[CAL311]
                         If ie < 3 Then
                             For je = ie + 1 To 3
@@ -449,26 +449,26 @@ Partial Public Class Bars3VCal3
                                 ' This is the upper-triangle slot (row ND1, column kp) inside the
                                 ' node's own 3×3 block.
                                 k = Idiag(kp) - kp + ND1
-                                RKmatb(k) = RKmatb(k) - PQ1(ie) * Cos(je)
+                                RKmatb(k) = RKmatb(k) + PQ1(ie) * Cos(je)
                             Next je
                         End If
 
                         ' Only the upper triangle is stored, so the cross-node block is written
-                        ' once, from the lower-numbered node, with the opposite sign to the
-                        ' same-node terms.
+                        ' once, from the lower-numbered node, and subtracted, where the same-node
+                        ' terms are added.
                         If ME1 = 1 And ne < my Then
                             '//[CAL314]
                             For je = 1 To 3
                                 kr = my + je
                                 kp = Idiag(kr) - kr + ND1
-                                RKmatb(kp) = RKmatb(kp) +
+                                RKmatb(kp) = RKmatb(kp) -
                                                 PQ1(ie) * Cos(je)
                             Next je
                         ElseIf ME1 = 2 And my < ne Then
                             For je = 1 To 3
                                 kr = ne + je
                                 kp = Idiag(kr) - kr + ND1
-                                RKmatb(kp) = RKmatb(kp) +
+                                RKmatb(kp) = RKmatb(kp) -
                                                 PQ1(ie) * Cos(je)
                             Next je
                         End If
