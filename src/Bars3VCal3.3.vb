@@ -931,7 +931,7 @@ Partial Public Class Bars3VCal3
                             End If
                         Next
 
-                        For jx = ix To 3
+                        For jx = 1 To 3
 
                             jp = Lx(jx)
                             If (jp > 0) Then
