@@ -120,26 +120,28 @@ Partial Public Class Bars3VCal3
 
         '固有振動数の並べ替え
 
-        Dim ism() As Integer, Silval3(), Silval4() As Double
+        Dim ism() As Integer, Silval3(), Silval4() As Double, Kof As Integer
         ReDim ism(L), Silval3(L), Silval4(L)
         ' This is a selection sort by squared modulus, largest first: (3, 4) gives 25 and sorts
         ' ahead of (0, 4) at 16. ism(KA) = 0 releases the previous tentative pick, with ism(0) as
-        ' a spare slot. If no remaining value has a positive modulus, KA stays 0 and element 0 is
-        ' copied.
+        ' a spare slot. If no remaining value has a positive modulus, KA stays 0 and element Kof is
+        ' copied. KindCalc 2 deflated its values into the last L entries, so Kof shifts the window
+        ' there.
+        If KindCalc = 2 Then Kof = NumLA - L Else Kof = 0
         For K0 = 1 To L
             KA = 0 : EK2 = 0.0#
             For L1 = 1 To L
                 If ism(L1) = 0 Then
-                    EK1 = Rmyu1(L1) ^ 2 + Rmyu2(L1) ^ 2
+                    EK1 = Rmyu1(Kof + L1) ^ 2 + Rmyu2(Kof + L1) ^ 2
                     If EK1 > EK2 Then ism(KA) = 0 : ism(L1) = 1 : KA = L1 : EK2 = EK1
                 End If
             Next L1
-            Silval3(K0) = Rmyu1(KA) : Silval4(K0) = Rmyu2(KA)
+            Silval3(K0) = Rmyu1(Kof + KA) : Silval4(K0) = Rmyu2(Kof + KA)
         Next K0
 
-        ' Only entries 1 to L are replaced, and entries above L keep their deflation order.
+        ' Only the L entries of the window are replaced; the others keep their deflation order.
         For K0 = 1 To L
-            Rmyu1(K0) = Silval3(K0) : Rmyu2(K0) = Silval4(K0)
+            Rmyu1(Kof + K0) = Silval3(K0) : Rmyu2(Kof + K0) = Silval4(K0)
 
         Next K0
 
