@@ -98,6 +98,8 @@ Partial Public Class Bars3VCal3
 
         g1.Dispose()
         g2.Dispose()
+        dfont.Dispose()
+        dBrush.Dispose()
     End Sub
     ''' <summary>
     ''' Amatrix holds only the first Norder rows; the rest of the nx by nx matrix is a diagonal
@@ -259,6 +261,8 @@ Partial Public Class Bars3VCal3
         End If
         g1.Dispose()
         g2.Dispose()
+        dfont.Dispose()
+        dBrush.Dispose()
     End Sub
 
     ''' <summary>
@@ -351,6 +355,8 @@ Partial Public Class Bars3VCal3
 
         g1.Dispose()
         g2.Dispose()
+        dfont.Dispose()
+        dBrush.Dispose()
     End Sub
     ''' <summary>
     ''' Each rotation picks the two diagonal entries that differ most and turns them in their own
@@ -458,6 +464,8 @@ Partial Public Class Bars3VCal3
         End If
         g1.Dispose()
         g2.Dispose()
+        dfont.Dispose()
+        dBrush.Dispose()
     End Sub
 
 
@@ -678,6 +686,8 @@ Line1:
         Next
         g1.Dispose()
         g2.Dispose()
+        dfont.Dispose()
+        dBrush.Dispose()
     End Sub
 
 

@@ -615,6 +615,8 @@ Partial Public Class Bars3VCal3
 
         Grap1.Dispose()
         Grap2.Dispose()
+        Font.Dispose()
+        Fcolor.Dispose()
 
     End Sub
 
@@ -814,6 +816,7 @@ Partial Public Class Bars3VCal3
         End If
 
         Grap1.Dispose() : Grap2.Dispose()
+        Font.Dispose() : Fcolor.Dispose()
     End Sub
 
     '------------------------------------------------------------------------------

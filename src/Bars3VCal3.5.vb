@@ -258,6 +258,8 @@ EndLoop:
 		
 		g1.Dispose()
 		g2.Dispose()
+		f1.Dispose()
+		b1.Dispose()
 		
 	End Sub
 	
@@ -393,6 +395,8 @@ EndLoop:
         Next i
         g1.Dispose()
         g2.Dispose()
+        f1.Dispose()
+        b1.Dispose()
 	End Sub
 	
 	Private Sub InitialSet()
@@ -804,6 +808,8 @@ EndLoop:
 		
 		g1.Dispose()
 		g2.Dispose()
+		f1.Dispose()
+		b1.Dispose()
 		
 	End Sub
 	

@@ -150,6 +150,8 @@ Partial Public Class Bars3VCal3
 		Loop Until Kiter >= Kmax Or l = 0
 		grp1.Dispose()
 		grp2.Dispose()
+		fnt.Dispose()
+		brs.Dispose()
 	End Sub
 	Private Sub Lanczos(ByVal nx As Integer)
 		'--------------------------------------------------------------
@@ -306,6 +308,8 @@ Partial Public Class Bars3VCal3
 		Next kx
 		grp1.Dispose()
 		grp2.Dispose()
+		fnt.Dispose()
+		brs.Dispose()
 	End Sub
 	''' <summary>
 	''' Only diagonal entries, found through Idiag, are compared. The maxima are not reset here, so
@@ -422,6 +426,8 @@ Partial Public Class Bars3VCal3
 		MatMaxCalc()
 		grp1.Dispose()
 		grp2.Dispose()
+		fnt.Dispose()
+		brs.Dispose()
 	End Sub
 	Private Sub MatrixReduct()
 		Dim NALL2 As Integer
@@ -974,6 +980,8 @@ Partial Public Class Bars3VCal3
 		Loop Until Kiter >= Kmax Or ic > 0
 		grp1.Dispose()
 		grp2.Dispose()
+		fnt.Dispose()
+		brs.Dispose()
 	End Sub
 	Private Sub Reciprocal()
 		'------------------------------------

@@ -295,6 +295,8 @@ Partial Public Class Bars3VCal3
         Next k
 
         gh.Dispose()
+        f.Dispose()
+        b.Dispose()
 
     End Sub
 
@@ -360,6 +362,8 @@ Partial Public Class Bars3VCal3
         Next k
 
         gh.Dispose()
+        f.Dispose()
+        b.Dispose()
 
     End Sub
 
@@ -794,6 +798,8 @@ Partial Public Class Bars3VCal3
         MsgBox(Record2, , "計算確認")
         gr.Dispose()
         gh.Dispose()
+        f.Dispose()
+        br.Dispose()
         '//[CAL60]
         Me.Close()
 

@@ -243,6 +243,8 @@ Partial Public Class Bars3VCal3
         '
         Pgra.Dispose()
         Pgra2.Dispose()
+        Font.Dispose()
+        Bru.Dispose()
         '
     End Sub
 
@@ -437,6 +439,8 @@ Partial Public Class Bars3VCal3
         '
         Pgra.Dispose()
         Pgra2.Dispose()
+        Font.Dispose()
+        Bru.Dispose()
         '
     End Sub
 
@@ -538,6 +542,8 @@ Partial Public Class Bars3VCal3
         Next I
         Pgra.Dispose()
         Pgra2.Dispose()
+        Font.Dispose()
+        Bru.Dispose()
         '
     End Sub
     ''' <summary>
@@ -646,6 +652,8 @@ Partial Public Class Bars3VCal3
 
         Pgra.Dispose()
         Pgra2.Dispose()
+        Font.Dispose()
+        Bru.Dispose()
         '
     End Sub
 End Class
