@@ -5,9 +5,7 @@ Imports System.IO
 Partial Public Class Bars3VCal3
     Inherits System.Windows.Forms.Form
 
-    '//[CAL30]
     '  固有円振動数の求解及び結果の出力
-    '//[CAL31]
     '  ＜＜ＭＫ型固有値解析の結果＞＞
 
     ''' <summary>
@@ -15,8 +13,6 @@ Partial Public Class Bars3VCal3
     ''' then EigenOut's results. SwK stays open for the vector checks and is closed by the caller.
     ''' </summary>
     Private Sub ResFileU()
-        '//[CAL31]
-        '//[CAL32]
 
         Dim SwKName, NewRecord As String
         Dim ss, ss1 As String
@@ -117,9 +113,7 @@ Partial Public Class Bars3VCal3
         SwK.WriteLine(NewRecord)
         SwK.WriteLine(SwKName)
 
-        EigenOut()  '      '//[CAL35]
-
-        '//[CAL37]
+        EigenOut()
 
         SwK.WriteLine(SwKName)
 
@@ -373,9 +367,7 @@ Partial Public Class Bars3VCal3
     ''' receive spring terms.
     ''' </summary>
     Private Sub SpringSet()
-        '//[CAL270]
 
-        '//[CAL271]
         Dim PQ1() As Single, PQ2() As Single
         Dim Cos() As Single, p1() As Single, p2() As Single
 
@@ -385,10 +377,7 @@ Partial Public Class Bars3VCal3
         Dim ie, je, kt, ne, my As Integer
         Dim k, kr, kp, ME1, ND1, N11 As Integer
         For kt = 1 To Nspring
-            '//[CAL274]
             If KPspring(kt, 2) = 0 Then
-                '//[CAL275]
-                '//[CAL276]
                 If Ntype < 3 Then
                     ' ND1 is one before the node's first DOF; the loop increments it before use.
                     ND1 = Ndim * (Kcomp(KPspring(kt, 1)) - 1)
@@ -396,8 +385,6 @@ Partial Public Class Bars3VCal3
                     ND1 = Lr(KPspring(kt, 1)) - 1
                 End If
 
-                '//[CAL280]
-                '//[CAL282]
                 For ie = 1 To 3
                     ' A spring with no second node adds Cspring per direction to the diagonal
                     ' only.
@@ -405,10 +392,8 @@ Partial Public Class Bars3VCal3
                     N11 = Idiag(ND1)
                     RKmatb(N11) = RKmatb(N11) + Cspring(kt, ie)
                 Next ie
-                '//[CAL284]
             Else
-                ' ﾊﾞﾈ要素[CAL285]
-                '//[CAL286]
+                ' ﾊﾞﾈ要素
                 ne = KPspring(kt, 1)
                 my = KPspring(kt, 2)
                 p1(1) = Xdata(ne)
@@ -420,7 +405,6 @@ Partial Public Class Bars3VCal3
 
                 CosCalc2(p1, p2, Cos)
 
-                '//[CAL292]
                 For ie = 1 To 3
                     ' Projects the spring constant onto the axis in Cos, so the terms below form
                     ' Cspring·c·cᵀ.
@@ -428,7 +412,6 @@ Partial Public Class Bars3VCal3
                     PQ2(ie) = Fspring(kt, 1) * Cos(ie)
                 Next ie
 
-                '//[CAL294]
                 If Ntype < 3 Then
                     ne = Ndim * (Kcomp(ne) - 1)
                     my = Ndim * (Kcomp(my) - 1)
@@ -437,16 +420,12 @@ Partial Public Class Bars3VCal3
                     my = Lr(my) - 1
                 End If
 
-                '//[CAL304]
                 For ME1 = 1 To 2
-                    '//[CAL305]
                     If ME1 = 1 Then ND1 = ne Else ND1 = my
                     For ie = 1 To 3
                         ND1 = ND1 + 1
                         N11 = Idiag(ND1)
-                        '//[CAL309]
                         RKmatb(N11) = RKmatb(N11) + PQ1(ie) * Cos(ie)
-                        '//[CAL311]
                         If ie < 3 Then
                             For je = ie + 1 To 3
                                 kp = ND1 + je - ie
@@ -461,7 +440,6 @@ Partial Public Class Bars3VCal3
                         ' once, from the lower-numbered node, and subtracted, where the same-node
                         ' terms are added.
                         If ME1 = 1 And ne < my Then
-                            '//[CAL314]
                             For je = 1 To 3
                                 kr = my + je
                                 kp = Idiag(kr) - kr + ND1
@@ -477,10 +455,8 @@ Partial Public Class Bars3VCal3
                             Next je
                         End If
                     Next ie
-                    '//[CAL326]
                 Next ME1
             End If
-            '//[CAL280]
         Next kt
 
     End Sub
@@ -493,13 +469,11 @@ Partial Public Class Bars3VCal3
     ''' </summary>
     Private Sub StoreS()
 
-        '//[CAL410]
         Dim kd, mdi As Integer
         Dim k1, k2 As Integer
         Dim m1 As Integer
         Dim kc As Integer
         Dim N11 As Integer
-        '//[CAL420]
         For m1 = 1 To Nvar
             kd = NPrefer(m1)
             If kd > 0 Then
@@ -575,14 +549,12 @@ Partial Public Class Bars3VCal3
     Private Sub Verification(ByVal kk As Integer,
                                      ByVal nx As Integer,
                                          ByRef z4 As Single)
-        '//[CAL350]
 
         Dim ns, i As Integer
         Dim CZS1, CZS2, ZEL2 As Single
         Dim e6 As String
         Dim SwKname As String
 
-        '//[CAL350]
         CZS1 = 0.0
         CZS2 = 0.0
         For i = 1 To nx
@@ -613,7 +585,6 @@ Partial Public Class Bars3VCal3
 
 
     Private Sub Bars3VCal3_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        '//[CAL30]
 
         Dim NewRecord As String
         Dim Record1 As String
@@ -621,8 +592,6 @@ Partial Public Class Bars3VCal3
         Dim Time1 As String
         Dim i, n1, n10 As Integer
         Dim Mf, Mh As Integer
-
-        '//[CAL31]       
 
         Dim gr As Graphics = Me.PictureBox1.CreateGraphics
         Dim gh As Graphics = Me.PictureBox2.CreateGraphics
@@ -632,12 +601,7 @@ Partial Public Class Bars3VCal3
         Me.Show()
         CalcRes = ""
 
-        '//[CAL34]
-
         Crate = 1.0E-03
-
-        '//[CAL36]
-
 
         Time1 = ""
         TimCal(0, Time1)
@@ -649,14 +613,11 @@ Partial Public Class Bars3VCal3
         Label2.Text = "しばらくお待ちください。"
         Refresh()
 
-        '//[CAL266]
         ReDim CosXBar(Nelem, 3), CosZBar(Nelem, 3)
         ReDim RlenBar(Nelem)
-        CosCalc()                                          '//[P04C]
-        '//[CAL269]
-        '//[CAL270]
-        MatrixMake()                                                '//[CAL12]
-        InitialSet()                       '//[CAL0900]
+        CosCalc()
+        MatrixMake()
+        InitialSet()
 
         ' KindEigen 0 and 1 go through Cholesky. KindEigen 2 builds a matrix of order NN and
         ' counts a pair for each requested mode.
@@ -665,12 +626,11 @@ Partial Public Class Bars3VCal3
             Mh = Mset
             Call Cholesky()
             Call AmatSet()
-        Else                               '//[CAL1160]
+        Else
             Mf = NN
-            Mh = 2 * Mset                     '//[CAL1410]
+            Mh = 2 * Mset
             Call AmatSet2()
         End If
-        ''//[CAL1170]
 
         NumMax = 2 * Mh
 
@@ -693,9 +653,6 @@ Partial Public Class Bars3VCal3
                 Call Balance2(Mf)              ' 対角化
             End If
         End If
-
-        '//[CAL1202]
-
 
         Application.DoEvents()
 
@@ -732,17 +689,13 @@ Partial Public Class Bars3VCal3
         ' 実対称３重対角行列の固有値の計算 ヤコビ法,二分法,
         ' ハウスホルダー法,アーノルデイ法 対 原点移動QR法
 
-        '//[CAL1220]
-        If KOrder < 0 Then                                                 '//[CAL2060]
+        If KOrder < 0 Then
             ' Runs before the results file is written.
-            Call Reciprocal()     '  //[CAL2060]
-        End If                                                             '//[CAL2060]
-        '//[CAL1222]
-        '//[CAL32]
+            Call Reciprocal()
+        End If
 
         Call ResFileU()
 
-        '//[CAL1240]
         ReDim ZError(Mh)
         ' ResFileU has opened SwK and ZError is sized to Mh, so EVecCalc must come after both. SwK
         ' is closed only after it.
@@ -759,7 +712,6 @@ Partial Public Class Bars3VCal3
         Label1.Text = "計算終了！"
         Label2.Text = "計算結果をファイルへ出力しました。"
 
-        '//[CAL372]
         Record2 = "計算が終了しました。"
         NewRecord = "No.、固有振動数、検証誤差比"
 
@@ -768,7 +720,7 @@ Partial Public Class Bars3VCal3
         If KindEigen = 0 Then
             Mh = Mset
         Else
-            Mh = 2 * Mset                                ' //[CAL1412]
+            Mh = 2 * Mset
         End If
 
         ' Here KindEigen = 1 also counts 2·Mset rows, and the summary shows at most ten.
@@ -800,7 +752,6 @@ Partial Public Class Bars3VCal3
         gh.Dispose()
         f.Dispose()
         br.Dispose()
-        '//[CAL60]
         Me.Close()
 
     End Sub
