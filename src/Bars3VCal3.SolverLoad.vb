@@ -671,13 +671,13 @@ Partial Public Class Bars3VCal3
                 Call Householder(Mf)
                 Call DoubleQR()
             Case 3
-                Call Arnordi2(Mf)
+                Call Arnoldi2(Mf)
                 ' Runs KaddBalance−1 more balance-and-Arnoldi rounds, then a final balance and
-                ' Householder reduction. With KaddBalance = 0, DoubleQR works on Arnordi2's result
+                ' Householder reduction. With KaddBalance = 0, DoubleQR works on Arnoldi2's result
                 ' directly.
                 For i = 1 To KaddBalance - 1
                     Call Balance(NumL)
-                    Call Arnordi(NumL)
+                    Call Arnoldi(NumL)
                 Next i
                 If KaddBalance > 0 Then
                     Call Balance(NumL)

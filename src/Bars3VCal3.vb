@@ -251,7 +251,7 @@ Partial Public Class Bars3VCal3
     ''' <summary>
     ''' Builds the first-order system matrix of order NN = 2*Norder for the Arnoldi step. With
     ''' KindCalc 2 the whole NN x NN matrix is stored. Otherwise only the Norder rows that are not
-    ''' an identity block are kept, and Arnordi2 supplies the identity half through Dstd.
+    ''' an identity block are kept, and Arnoldi2 supplies the identity half through Dstd.
     ''' </summary>
     Private Sub AmatSet2()
 
@@ -270,7 +270,7 @@ Partial Public Class Bars3VCal3
             ReDim Amatrix(Bars3VCom.Norder, NN)
             ReDim Dstd(Bars3VCom.Norder)
             ' Dstd is the diagonal of the identity block that the compact form leaves out;
-            ' Arnordi2 multiplies by it.
+            ' Arnoldi2 multiplies by it.
             For I = 1 To Bars3VCom.Norder
                 Dstd(I) = 1.0
             Next I
@@ -374,7 +374,7 @@ Partial Public Class Bars3VCal3
             For K = 1 To NumEff
                 ' In this branch RKmatb goes to Solver1. Cmatb fills columns 1..Norder, RMmatb
                 ' fills columns Norder+1..NN, and the identity sits lower-left. This layout must
-                ' match the KOrder test in Arnordi2.
+                ' match the KOrder test in Arnoldi2.
                 TKmatb(K) = RKmatb(K)
             Next K
             Call Solver1(Bars3VCom.Norder)
@@ -449,7 +449,7 @@ Partial Public Class Bars3VCal3
     ''' Each projection is subtracted before the next is taken. The result overwrites the upper-left
     ''' NumL x NumL of Amatrix, so Amatrix must be full nx x nx on entry.
     ''' </summary>
-    Private Sub Arnordi(ByVal nx As Integer)
+    Private Sub Arnoldi(ByVal nx As Integer)
         Dim CL, S As String, I, Ie, Ierror, J, K As Integer, Nhand As Integer
         Dim W(nx) As Double, OM(NumL, NumL) As Double, Q(NumL, nx) As Double
         Dim Pgra As Graphics = PictureBox1.CreateGraphics
@@ -547,11 +547,11 @@ Partial Public Class Bars3VCal3
         '
     End Sub
     ''' <summary>
-    ''' Same reduction as Arnordi, but for the compact Norder-row Amatrix from AmatSet2. The
+    ''' Same reduction as Arnoldi, but for the compact Norder-row Amatrix from AmatSet2. The
     ''' identity half of each product is Dstd(I) times the matching half of the vector, and KOrder
     ''' picks which half of W that is.
     ''' </summary>
-    Private Sub Arnordi2(ByVal nx As Integer)
+    Private Sub Arnoldi2(ByVal nx As Integer)
         Dim CL, S As String, I, Ie, Ierror, J, K As Integer, Nhand As Integer
         Dim W(nx) As Double, OM(NumL, NumL) As Double, Q(NumL, nx) As Double
         Dim Pgra As Graphics = PictureBox1.CreateGraphics
