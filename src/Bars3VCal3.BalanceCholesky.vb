@@ -365,7 +365,7 @@ Partial Public Class Bars3VCal3
     ''' </summary>
     Private Sub BalanceS(nx As Integer)
         'Ehouse Balancing
-        Dim i, j, l, lm1 As Integer, nxm1, n1, n2, itr, ilmax, jlmax As Integer
+        Dim i, j, l, lm1 As Integer, nxm1, n1, itr, ilmax, jlmax As Integer
         Dim amx, ak, al, aa, c, s, t, cs, ss, su As Double
         Dim g1 As Graphics = PictureBox1.CreateGraphics
         Dim g2 As Graphics = PictureBox2.CreateGraphics
@@ -475,7 +475,7 @@ Partial Public Class Bars3VCal3
     ''' gives mb = 3·(4+1) = 15.
     ''' </summary>
     Private Sub BandWidth2(ByRef mb As Integer, kcbuf() As Integer)
-        Dim j As Integer, i As Integer, n1 As Integer, n2 As Integer, iabs As Integer, mbmax As Integer, id As Integer, nd1 As Integer, nd2 As Integer
+        Dim i As Integer, n1 As Integer, n2 As Integer, iabs As Integer, mbmax As Integer, id As Integer, nd1 As Integer, nd2 As Integer
 
         mbmax = 0
         For i = 1 To Nelem
@@ -513,8 +513,8 @@ Partial Public Class Bars3VCal3
     ''' numbers. Example: numbers 2 and 4 with nvarb 3, 2, 3 give 8.
     ''' </summary>
     Private Sub BandWidth3(ByRef mb As Integer, kcbuf() As Integer, nvarb() As Integer)
-        Dim j As Integer, i As Integer, n1 As Integer, n2 As Integer, iabs As Integer, mbmax As Integer, id As Integer, nd1 As Integer, nd2 As Integer
-        Dim m As Integer, ms As Integer, mv As Integer, m1 As Integer, m2 As Integer
+        Dim i As Integer, n1 As Integer, n2 As Integer, mbmax As Integer, id As Integer, nd1 As Integer, nd2 As Integer
+        Dim m As Integer, ms As Integer, m1 As Integer, m2 As Integer
 
         mbmax = 0
         For i = 1 To Nelem
@@ -613,7 +613,7 @@ Partial Public Class Bars3VCal3
         Dim dfont As New Font("ＭＳ ゴシック", 9.0)
         Dim dBrush As New SolidBrush(System.Drawing.Color.Black)
         Dim nj As Integer, bmess As String, amess As String, mess As String, tmess As String
-        Dim nk As Integer, cc As Double, wk As Double, w2 As Double
+        Dim nk As Integer, wk As Double, w2 As Double
 
         ReDim Umatrix(NumEff)
         tmess = "" : amess = "Cholesky分解" : mess = "経過時間"

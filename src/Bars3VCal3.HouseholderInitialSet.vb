@@ -12,12 +12,10 @@ Partial Public Class Bars3VCal3
 	
 	Private Sub EVecOut(ByVal icc As Integer, ByVal kk As Integer)
 		
-		Dim i, j, k, ii, jj, jh, ner As Integer
-		Dim i11, i12, i13, i14, i15 As Integer
+		Dim j, k, jh As Integer
+		Dim i12, i14, i15 As Integer
 		Dim E1, Em1, Em2 As Single
         Dim EvectorS(Ndim) As Single
-		Dim ai, ai1, ai2 As Double
-		Dim pHi_s, pHi_c, pHi, SArg, CArg As Double
 		Dim strLine As String, st1 As String, s10 As String
 		
 		'固有ベクトルを出力
@@ -402,7 +400,7 @@ EndLoop:
 	Private Sub InitialSet()
 		'初期設定
 		
-		Dim jb, i11 As Integer
+		Dim jb As Integer
 		
 		If Ntype = 1 Then
 			Ndim = 3
@@ -446,7 +444,7 @@ EndLoop:
 	Private Sub InitialSet1()
 		'ローカル座標系におけるマトリックスの初期設定
 		
-		Dim i, j, k, jx, jy As Integer
+		Dim i, j, k, jx As Integer
 		
 		If Ntype = 1 Then
 			Nvar = 6
@@ -713,7 +711,7 @@ EndLoop:
 		
 		Dim i, j, k, ii, kk As Integer
 		Dim crMax, pivote, c1, cx As Double
-		Dim strLine As String, st1 As String
+		Dim st1 As String
 		
 		Dim g1 As Graphics = Me.PictureBox1.CreateGraphics()
 		Dim g2 As Graphics = Me.PictureBox2.CreateGraphics()

@@ -21,7 +21,7 @@ Partial Public Class Bars3VCal3
 		Dim alfa, betw As Double
 		Dim gama, delta As Double
 		Dim cosin, sinus As Double
-		Dim azero, aelem As Double
+		Dim azero As Double
 		Dim bz0, be0, bzz As Double
 		Dim wx As Double
 		Dim nitem As Integer
@@ -164,7 +164,7 @@ Partial Public Class Bars3VCal3
 		'          ALPHA() は得られる対角要素  (O)
 		'          BETA() は三重対角行列の副対角要素. 
 		'---------------------------------------------------------------------------
-		Dim Stitle, Phead, Pcondi As String
+		Dim Stitle, Pcondi As String
 		Dim kx, jx As Integer
 		Dim ikz, iprm, ikz1 As Integer
 		Dim ikflg As Integer
@@ -340,8 +340,7 @@ Partial Public Class Bars3VCal3
 		Dim Stitle, Phead, Pcondi As String
 		Dim ikz, ikz1 As Integer
 		Dim ier1, ier, kflgw, knum, mbd, nelp As Integer
-		Dim k, l, m As Integer
-		Dim mdf, mdgn, nratio As Integer
+		Dim mdf As Integer
 		Dim xbuf() As Single
 		Dim ybuf() As Single
 		Dim zbuf() As Single
@@ -436,17 +435,13 @@ Partial Public Class Bars3VCal3
 		Dim NP1 As Integer
 		Dim NP2 As Integer
 		Dim NP2W As Integer
-		Dim NV1 As Integer
-		Dim NV2 As Integer
 		Dim NDG As Integer
-		Dim j As Integer
-		Dim i, k, l As Integer
-		Dim npp, ADDR1, ADDR2, SBNDH As Integer
-		Dim SBNDE, SBNDD, ISW As Integer
+		Dim k As Integer
+		Dim ADDR1, ADDR2, SBNDH As Integer
+		Dim SBNDE, SBNDD As Integer
 		Dim NUM As Integer
-		Dim kw, IX, ixn, knum As Integer
-		Dim nadd1, nadd2, lr2, nnd, ncr, ie, irvar As Integer
-		Dim lg1, lg2 As Integer
+		Dim IX, IXN, KNUM As Integer
+		Dim nadd1, lr2 As Integer
 		'-----------------------------------
 		ReDim Lcomp(Nall)
 		'ノード番号の設定
@@ -571,7 +566,7 @@ Partial Public Class Bars3VCal3
 		'ただし対称行列の要素を選択している。
 		'-----------------------------------------------------------------------
 		Dim kz, k, i, mdg1, ike, ikz, mdg5, mtmp As Integer
-		Dim mdg2, mdg3, mp1, mp2, mp3p, mp3, kbufx, ls3 As Integer
+		Dim mdg2, mdg3, mp1, mp2 As Integer
 		Dim asave As Single
 		Dim nbuf3(10) As Integer
 		Dim NSUB1(10) As Integer
@@ -870,9 +865,9 @@ Partial Public Class Bars3VCal3
 		'          EMAX ....最終出力時は相殺項. 
 		'---------------------------------------------------------------------
 		Dim Stitle, Phead, Pcondi As String
-		Dim nmid, kp, jp, ncnt As Integer
+		Dim kp, jp, ncnt As Integer
 		Dim ibnd, nmtp2 As Integer
-		Dim wx, bz As Double
+		Dim bz As Double
 		Dim grp1 As Graphics
 		Dim grp2 As Graphics
 		Dim fnt As New Font("ＭＳ ゴシック", 9)
