@@ -33,12 +33,12 @@ Partial Public Class Bars3VCal3
             Application.DoEvents()
             amess = "行列のﾊﾞﾗﾝｽ処理  k=" + Str(itr)
             g1.Clear(System.Drawing.Color.White)
-            g1.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g1.DrawString(amess, dfont, dBrush, 1, 1)
 
             TimCal(1, bmess)
             amess = "経過時間" & bmess
             g2.Clear(System.Drawing.Color.White)
-            g2.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g2.DrawString(amess, dfont, dBrush, 1, 1)
 
             For i = 1 To nx
                 If Rnd() < 0.5 Then
@@ -136,12 +136,12 @@ Partial Public Class Bars3VCal3
             Application.DoEvents()
             amess = "行列のﾊﾞﾗﾝｽ処理  k=" + Str(itr)
             g1.Clear(System.Drawing.Color.White)
-            g1.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g1.DrawString(amess, dfont, dBrush, 1, 1)
 
             TimCal(1, bmess)
             amess = "経過時間" & bmess
             g2.Clear(System.Drawing.Color.White)
-            g2.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g2.DrawString(amess, dfont, dBrush, 1, 1)
 
             For i = 1 To nx
                 If Rnd() < 0.5 Then
@@ -296,12 +296,12 @@ Partial Public Class Bars3VCal3
             Application.DoEvents()
             amess = "行列のﾊﾞﾗﾝｽ処理  k=" + Str(itr)
             g1.Clear(System.Drawing.Color.White)
-            g1.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g1.DrawString(amess, dfont, dBrush, 1, 1)
 
             TimCal(1, bmess)
             amess = "経過時間" & bmess
             g2.Clear(System.Drawing.Color.White)
-            g2.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g2.DrawString(amess, dfont, dBrush, 1, 1)
 
             For i = 1 To nx
                 If Rnd() < 0.5 Then
@@ -379,12 +379,12 @@ Partial Public Class Bars3VCal3
         For itr = 1 To NBalance
             amess = "行列のﾊﾞﾗﾝｽ処理  k=" + Str(itr)
             g1.Clear(System.Drawing.Color.White)
-            g1.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g1.DrawString(amess, dfont, dBrush, 1, 1)
 
             TimCal(1, bmess)
             amess = "経過時間" & bmess
             g2.Clear(System.Drawing.Color.White)
-            g2.DrawString(amess, dfont, dBrush, CSng(1), CSng(1))
+            g2.DrawString(amess, dfont, dBrush, 1, 1)
 
             Application.DoEvents()
             j = 0
@@ -637,12 +637,12 @@ Partial Public Class Bars3VCal3
             If nj = 9 Then
                 bmess = amess + "  No." + Str(j)
                 g1.Clear(System.Drawing.Color.White)
-                g1.DrawString(bmess, dfont, dBrush, CSng(1), CSng(1))
+                g1.DrawString(bmess, dfont, dBrush, 1, 1)
 
                 TimCal(1, tmess)
                 bmess = mess & tmess
                 g2.Clear(System.Drawing.Color.White)
-                g2.DrawString(bmess, dfont, dBrush, CSng(1), CSng(1))
+                g2.DrawString(bmess, dfont, dBrush, 1, 1)
 
                 nj = 0
             Else

@@ -1,5 +1,3 @@
-Imports System.IO    'ファイル入出力
-
 Partial Public Class Bars3VCal3
     Inherits System.Windows.Forms.Form
 
@@ -187,7 +185,7 @@ Partial Public Class Bars3VCal3
                 ' The eigenvalue is ω² and the frequency is ω/2π, so 394.78 gives about 3.162. A
                 ' non-positive eigenvalue reports 0.
                 If Ek0 > 0.0 Then
-                    Eji = CSng(Math.Sqrt(Ek0) / 6.283185005187988)
+                    Eji = CSng(Math.Sqrt(Ek0) / 6.283185!)
                 Else : Eji = 0.0#
                 End If
                 Efreq(Ig) = Eji
@@ -480,12 +478,11 @@ Partial Public Class Bars3VCal3
         Dim Grap2 As Graphics = PictureBox2.CreateGraphics()
         Dim Font As Font = New Font("ＭＳ ゴシック", 9)
         Dim Fcolor As Brush = New SolidBrush(Color.Black)
-        Dim K3 As Integer
 
         Sa = "" : tim = "固有ﾍﾞｸﾄﾙ計算中"
         Grap1.Clear(Color.White)
         Grap1.DrawString(tim, Font, Fcolor, 1, 1)
-        K3 = 1 : Call TimCal(K3, Sa) : tim = "経過時間" + Sa
+        Call TimCal(1, Sa) : tim = "経過時間" + Sa
         Grap2.Clear(Color.White)
         Grap2.DrawString(tim, Font, Fcolor, 1, 1)
 
@@ -633,13 +630,12 @@ Partial Public Class Bars3VCal3
         Dim Grap2 As Graphics = PictureBox2.CreateGraphics()
         Dim Font As Font = New Font("ＭＳ ゴシック", 9)
         Dim Fcolor As Brush = New SolidBrush(Color.Black)
-        Dim K2 As Integer
         ReDim Gwk2(Norder)
 
         Sa = "" : tim = "複素数固有ﾍﾞｸﾄﾙ計算中"
         Grap1.Clear(Color.White)
         Grap1.DrawString(tim, Font, Fcolor, 1, 1)
-        K2 = 1 : Call TimCal(K2, Sa) : tim = "経過時間" + Sa
+        Call TimCal(1, Sa) : tim = "経過時間" + Sa
         Grap2.Clear(Color.White)
         Grap2.DrawString(tim, Font, Fcolor, 1, 1) : Sa = ""
         n0 = 2 * Norder
@@ -686,7 +682,7 @@ Partial Public Class Bars3VCal3
         Next K0
         For L1 = 1 To Norder
             tim = "行列掛け算  i=" + LTrim(Str(L1)) + "  "
-            K2 = 1 : Call TimCal(K2, Sa) : tim = tim + Sa
+            Call TimCal(1, Sa) : tim = tim + Sa
             Grap2.Clear(Color.White) : Grap2.DrawString(tim, Font, Fcolor, 1, 1)
             Application.DoEvents()
 

@@ -1,7 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports System.Drawing.Text
-Imports System.IO
 Partial Public Class Bars3VCal3
 	Inherits System.Windows.Forms.Form
 	
@@ -173,8 +171,7 @@ Partial Public Class Bars3VCal3
 				g1.Clear(Color.White)
 				g1.DrawString(d1, f1, b1, 1, 1)
 				
-				m = 1
-				Call Bars3VCom.TimCal(m, st1)
+				Call Bars3VCom.TimCal(1, st1)
 				d1 = "経過時間" & st1
 				g2.Clear(Color.White)
 				g2.DrawString(d1, f1, b1, 1, 1)
@@ -334,8 +331,7 @@ EndLoop:
                     g1.Clear(Color.White)
                     g1.DrawString(st1, f1, b1, 1, 1)
                     
-                    k = 1
-                    Call Bars3VCom.TimCal(k, st1)
+                    Call Bars3VCom.TimCal(1, st1)
                     st1 = "経過時間" & st1
                     g2.Clear(Color.White)
                     g2.DrawString(st1, f1, b1, 1, 1)
@@ -365,8 +361,7 @@ EndLoop:
                     g1.Clear(Color.White)
                     g1.DrawString(st1, f1, b1, 1, 1)
                     
-                    k = 1
-                    Call Bars3VCom.TimCal(k, st1)
+                    Call Bars3VCom.TimCal(1, st1)
                     st1 = "経過時間" & st1
                     g2.Clear(Color.White)
                     g2.DrawString(st1, f1, b1, 1, 1)
@@ -743,8 +738,7 @@ EndLoop:
 				g1.Clear(Color.White)
 				g1.DrawString(st1, f1, b1, 1, 1)
 				
-				k = 1
-				Call Bars3VCom.TimCal(k, st1)
+				Call Bars3VCom.TimCal(1, st1)
 				st1 = "経過時間" & st1
 				g2.Clear(Color.White)
 				g2.DrawString(st1, f1, b1, 1, 1)

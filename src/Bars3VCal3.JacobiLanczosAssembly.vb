@@ -166,7 +166,7 @@ Partial Public Class Bars3VCal3
 		'---------------------------------------------------------------------------
 		Dim Stitle, Pcondi As String
 		Dim kx, jx As Integer
-		Dim ikz, iprm, ikz1 As Integer
+		Dim ikz, ikz1 As Integer
 		Dim ikflg As Integer
 		Dim alfa, bz0, bz1, ph0 As Double
 		Dim bzz As Double
@@ -223,7 +223,7 @@ Partial Public Class Bars3VCal3
 				Next kx
 				' A Rayleigh quotient this small is treated as breakdown and ends the process, as
 				' does any exception in this block.
-				If Math.Abs(bzz) < 0.00000000000000000000000000000001# Then
+				If Math.Abs(bzz) < 1.0E-32 Then
 					ikflg = 1
 				Else
 					Alpha(ikz) = bzz
@@ -252,13 +252,12 @@ Partial Public Class Bars3VCal3
 					If ikz > 1 Then
 						'===============再直交化の処理==================
 						For ikz1 = 1 To ikz - 1
-							'----------iprm<ikzとのtベクトル1の内積をとる--------
+							'----------ikz1<ikzとのtベクトル1の内積をとる--------
 							alfa = 0.0
 							For kx = 1 To nx
 								alfa = alfa + vect0(kx) * Smatrix(ikz1, kx)
 							Next kx
 							wk1 = alfa
-							iprm = ikz1
 							If Math.Abs(wk1) < EpsT Then
 								wk1 = 0.0
 							End If
@@ -339,7 +338,7 @@ Partial Public Class Bars3VCal3
 	Private Sub MatrixMake()
 		Dim Stitle, Phead, Pcondi As String
 		Dim ikz, ikz1 As Integer
-		Dim ier1, ier, kflgw, knum, mbd, nelp As Integer
+		Dim ier1, ier, knum, mbd, nelp As Integer
 		Dim mdf As Integer
 		Dim xbuf() As Single
 		Dim ybuf() As Single
@@ -376,11 +375,10 @@ Partial Public Class Bars3VCal3
 		Pcondi = "経過時間" & Stitle
 		grp2.Clear(Color.White)
 		grp2.DrawString(Pcondi, fnt, brs, 1.0!, 1.0!)
-		kflgw = 0
 		System.Windows.Forms.Application.DoEvents()
 		knum = 0
 		For ikz = 1 To Nelem
-			ElemMatrix(ikz, kflgw)
+			ElemMatrix(ikz, 0)
 			StoreS()
 			If knum < 99 Then
 				knum = knum + 1
@@ -524,7 +522,7 @@ Partial Public Class Bars3VCal3
 				If NM < NALL2 Then
 					For IX = Idiag(NM) + 1 To NumEff
 						IXN = IX - NUM
-						Me.RKmatb(IXN) = RKmatb(IX)
+						RKmatb(IXN) = RKmatb(IX)
 						RMmatb(IXN) = RMmatb(IX)
 					Next IX
 					' Diagonal pointers move one index down to close the gap left by column NM,

@@ -1,7 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports System.Math
-Imports System.IO
 Partial Public Class Bars3VCal3
     Inherits System.Windows.Forms.Form
 
@@ -560,7 +558,7 @@ Partial Public Class Bars3VCal3
         For i = 1 To nx
             ZEL2 = Amatrix(1, i)
             CZS1 = CZS1 + ZEL2 * Evector(i)
-            ZEL2 = Abs(ZEL2)
+            ZEL2 = Math.Abs(ZEL2)
             If ZEL2 > CZS2 Then CZS2 = ZEL2
         Next i
 
