@@ -1,5 +1,4 @@
 Partial Public Class Bars3VCal3
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Diagonal similarity scaling D·A·D⁻¹ with D=diag(xa): eigenvalues stay the same while row and

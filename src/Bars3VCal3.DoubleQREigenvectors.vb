@@ -1,5 +1,4 @@
 Partial Public Class Bars3VCal3
-    Inherits System.Windows.Forms.Form
 
     '  外部ファイル書き込みのための変数の設定
     '整合質量用マトリックスのバンド幅(片側),最大過程数,固有値の自由度数

@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Partial Public Class Bars3VCal3
-	Inherits System.Windows.Forms.Form
 	'固有値計算
 	Private Sub JacobiCalc(ByVal nx As Integer)
 		'---------------------------------------------------------

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Partial Public Class Bars3VCal3
-    Inherits System.Windows.Forms.Form
 
     '  固有円振動数の求解及び結果の出力
     '  ＜＜ＭＫ型固有値解析の結果＞＞
