@@ -13,13 +13,13 @@ Partial Public Class Bars3VCal3
 		Dim i12, i14, i15 As Integer
 		Dim E1, Em1, Em2 As Single
         Dim EvectorS(Ndim) As Single
-		Dim strLine As String, st1 As String, s10 As String
+		Dim strLine As String, st1 As String, Separator As String
 		
 		'固有ベクトルを出力
 
 		strLine = ""
 
-        s10 = "-------------------------------------------------------"
+        Separator = "-------------------------------------------------------"
         ' For icc 2 and above, only a heading is written, stating that this vector is the previous
         ' one with its imaginary parts negated.
         If icc >= 2 Then
@@ -127,7 +127,7 @@ Partial Public Class Bars3VCal3
 
         End If
 
-        SwK.WriteLine(s10)
+        SwK.WriteLine(Separator)
 		
 		'逆対称ベクトルの存在を書く
 		If KindEigen = 1 Then
@@ -135,7 +135,7 @@ Partial Public Class Bars3VCal3
 			strLine = "＜固有ベクトル＞  No.," & Str(jh)
 			SwK.WriteLine(strLine)
 			SwK.WriteLine("  前記ベクトルと同じ")
-			SwK.WriteLine(s10)
+			SwK.WriteLine(Separator)
 		End If
 	End Sub
 	

@@ -11,7 +11,7 @@ Partial Public Class Bars3VCal3
     ''' </summary>
     Private Sub ResFileU()
 
-        Dim SwKName, NewRecord As String
+        Dim Separator, NewRecord As String
         Dim ss, ss1 As String
 
         SwK = New System.IO.StreamWriter(Fy)
@@ -96,8 +96,8 @@ Partial Public Class Bars3VCal3
             SwK.WriteLine(NewRecord)
         End If
 
-        SwKName = "-------------------------------------------------------"
-        SwK.WriteLine(SwKName)
+        Separator = "-------------------------------------------------------"
+        SwK.WriteLine(Separator)
 
         NewRecord = "Ｍ行列要素の最大値," & Str(RMmax)
         SwK.WriteLine(NewRecord)
@@ -108,11 +108,11 @@ Partial Public Class Bars3VCal3
         End If
         NewRecord = "Ｋ行列要素の最大値," & Str(RKmax)
         SwK.WriteLine(NewRecord)
-        SwK.WriteLine(SwKName)
+        SwK.WriteLine(Separator)
 
         EigenOut()
 
-        SwK.WriteLine(SwKName)
+        SwK.WriteLine(Separator)
 
     End Sub
 
@@ -550,7 +550,7 @@ Partial Public Class Bars3VCal3
         Dim ns, i As Integer
         Dim CZS1, CZS2, ZEL2 As Single
         Dim e6 As String
-        Dim SwKname As String
+        Dim NewRecord As String
 
         CZS1 = 0.0
         CZS2 = 0.0
@@ -573,8 +573,8 @@ Partial Public Class Bars3VCal3
         e6 = Str(z4) & ","
         ' Pads the ratio to 15 characters so the second value lines up.
         e6 = e6 & Space(15 - Len(e6)) & Str(CZS2)
-        SwKname = "＜固有ベクトル＞  No.," & Str(ns)
-        SwK.WriteLine(SwKname)
+        NewRecord = "＜固有ベクトル＞  No.," & Str(ns)
+        SwK.WriteLine(NewRecord)
         SwK.WriteLine("検証誤差比、基準要素絶対値")
         SwK.WriteLine(e6)
 
